@@ -41,6 +41,9 @@ Public Class Form1Tests
         Return shown
     End Function
 
+    Private Declare Function dup Lib "libc" (fd As Integer) As Integer
+    Private Declare Function dup2 Lib "libc" (fd As Integer, fd2 As Integer) As Integer
+
     Private Shared Function Shown() As Form1
         Dim form As New Form1()
         form.Show()
@@ -88,5 +91,21 @@ Public Class Form1Tests
             Assert.StartsWith("Installation failed: ", Click(form, "Install"))
         End Using
         Assert.Null(Registered())
+    End Sub
+
+    <Fact>
+    Public Sub AboutStartsBrowserStandIn()
+        ' The stand-in inherits standard output: point it at a file while About is clicked.
+        Dim report = Path.Combine(dir, "stdout")
+        Dim saved = dup(1)
+        Using output As New FileStream(report, FileMode.Create)
+            dup2(output.SafeFileHandle.DangerousGetHandle(), 1)
+            Using form = Shown()
+                Click(form, "About")
+                Assert.True(form.Visible)
+            End Using
+            dup2(saved, 1)
+        End Using
+        Assert.True(Threading.SpinWait.SpinUntil(Function() File.ReadAllText(report).Contains("Browser stand-in opened http://devsite.example"), 10000))
     End Sub
 End Class
