@@ -13,11 +13,13 @@ Public Class Form1
         Try
             My.Computer.FileSystem.CreateDirectory(fullpath)
             SW = New StreamWriter(fullpath & filename)
-            SW.WriteLine("<html><body><script language=""javascript""><!--" & vbNewLine & _
-            "var gsNO_WCRIPT_ERROR='This requires the Windows Scripting Host and Firefox to be installed on your system'; var win = external.menuArguments; var sFile; var element = win.document.activeElement; if (element.href){sFile=element.href;}else{sFile=win.document.URL;}sFile=String(sFile).replace(/""/g,'%22').replace(/(\\+)$/,'$1$1');try{ var WshShell = new ActiveXObject(""WScript.Shell""); var sFDPath = '" & safeFullPath & "\\Mozilla Firefox\\firefox.exe '; var oExec = WshShell.run('""' + sFDPath + '"" ""' + sFile + '""', 2);}catch(ex){ win.alert(gsNO_WCRIPT_ERROR)}" & _
-            vbNewLine & " --> </script> </body></html>")
-            SW.Flush()
-            SW.Close()
+            Using SW
+                SW.WriteLine("<html><body><script language=""javascript""><!--" & vbNewLine & _
+                "var gsNO_WCRIPT_ERROR='This requires the Windows Scripting Host and Firefox to be installed on your system'; var win = external.menuArguments; var sFile; var element = win.document.activeElement; if (element.href){sFile=element.href;}else{sFile=win.document.URL;}sFile=String(sFile).replace(/""/g,'%22').replace(/(\\+)$/,'$1$1');try{ var WshShell = new ActiveXObject(""WScript.Shell""); var sFDPath = '" & safeFullPath & "\\Mozilla Firefox\\firefox.exe '; var oExec = WshShell.run('""' + sFDPath + '"" ""' + sFile + '""', 2);}catch(ex){ win.alert(gsNO_WCRIPT_ERROR)}" & _
+                vbNewLine & " --> </script> </body></html>")
+                SW.Flush()
+                SW.Close()
+            End Using
 
             Dim MyReg As Microsoft.Win32.RegistryKey
             Dim MyKey As Microsoft.Win32.RegistryKey
@@ -25,6 +27,8 @@ Public Class Form1
             MyReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\\Microsoft\\Internet Explorer\\MenuExt")
             MyKey = MyReg.CreateSubKey("&Open In Firefox")
             MyKey.SetValue("", fullpath & filename)
+            MyKey.Close()
+            MyReg.Close()
             MessageBox.Show("Installation Complete: Restart Internet Explorer")
         Catch ex As Exception
             MessageBox.Show("Installation failed: " & ex.Message)
@@ -33,10 +37,15 @@ Public Class Form1
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         Try
-            My.Computer.FileSystem.DeleteDirectory(ProgramFiles & "\" & ProgramFolder, FileIO.DeleteDirectoryOption.DeleteAllContents)
+            If My.Computer.FileSystem.DirectoryExists(ProgramFiles & "\" & ProgramFolder) Then
+                My.Computer.FileSystem.DeleteDirectory(ProgramFiles & "\" & ProgramFolder, FileIO.DeleteDirectoryOption.DeleteAllContents)
+            End If
             Dim FindKey As Microsoft.Win32.RegistryKey
             FindKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\\Microsoft\\Internet Explorer\\MenuExt", True)
-            FindKey.DeleteSubKey("&Open In Firefox", False)
+            If FindKey IsNot Nothing Then
+                FindKey.DeleteSubKey("&Open In Firefox", False)
+                FindKey.Close()
+            End If
             MessageBox.Show("Uninstall complete: Restart Internet Explorer")
         Catch ex As Exception
             MessageBox.Show("Uninstall Failed: " & ex.Message)

@@ -72,6 +72,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub UninstallRemovesFolderAndKey()
         Using form = Shown()
+            Assert.Equal("Uninstall complete: Restart Internet Explorer", Click(form, "Uninstall"))
             Click(form, "Install")
             Assert.Equal("Uninstall complete: Restart Internet Explorer", Click(form, "Uninstall"))
         End Using
@@ -81,9 +82,6 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub FailuresAreReported()
-        Using form = Shown()
-            Assert.StartsWith("Uninstall Failed: ", Click(form, "Uninstall"))
-        End Using
         Dim notAFolder = Path.Combine(dir, "file")
         File.WriteAllText(notAFolder, "")
         Environment.SetEnvironmentVariable("ProgramFiles(x86)", notAFolder)
