@@ -24,7 +24,7 @@ Public Class Form1
             Dim MyReg As Microsoft.Win32.RegistryKey
             Dim MyKey As Microsoft.Win32.RegistryKey
 
-            MyReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\\Microsoft\\Internet Explorer\\MenuExt")
+            MyReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Internet Explorer\MenuExt")
             MyKey = MyReg.CreateSubKey("&Open In Firefox")
             MyKey.SetValue("", fullpath & filename)
             MyKey.Close()
@@ -41,7 +41,7 @@ Public Class Form1
                 My.Computer.FileSystem.DeleteDirectory(ProgramFiles & "\" & ProgramFolder, FileIO.DeleteDirectoryOption.DeleteAllContents)
             End If
             Dim FindKey As Microsoft.Win32.RegistryKey
-            FindKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\\Microsoft\\Internet Explorer\\MenuExt", True)
+            FindKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Internet Explorer\MenuExt", True)
             If FindKey IsNot Nothing Then
                 FindKey.DeleteSubKey("&Open In Firefox", False)
                 FindKey.Close()

@@ -17,7 +17,7 @@ Public Class Form1Tests
 
     ' Opened with the program's own spelling, so that Mono's registry reads back what the form wrote.
     Private Shared Function MenuExt(Optional writable As Boolean = False) As RegistryKey
-        Return Registry.CurrentUser.OpenSubKey("Software\\Microsoft\\Internet Explorer\\MenuExt", writable)
+        Return Registry.CurrentUser.OpenSubKey("Software\Microsoft\Internet Explorer\MenuExt", writable)
     End Function
 
     Private Shared Function Registered() As Object
