@@ -7,7 +7,7 @@ Public Class Form1
     Private ProgramFolder As String = "OpenInFirefox"
     Private filename As String = "fopen.html"
     Private fullpath As String = ProgramFiles & "\" & ProgramFolder & "\"
-    Private safeFullPath = Replace(getProgramFiles(), "\", "\\")
+    Private safeProgramFiles = Replace(getProgramFiles(), "\", "\\")
     Dim myFile As New FileInfo(fullpath)
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         Try
@@ -15,7 +15,7 @@ Public Class Form1
             SW = New StreamWriter(fullpath & filename)
             Using SW
                 SW.WriteLine("<html><body><script language=""javascript""><!--" & vbNewLine & _
-                "var gsNO_WCRIPT_ERROR='This requires the Windows Scripting Host and Firefox to be installed on your system'; var win = external.menuArguments; var sFile; var element = win.document.activeElement; if (element.href){sFile=element.href;}else{sFile=win.document.URL;}sFile=String(sFile).replace(/""/g,'%22').replace(/(\\+)$/,'$1$1');try{ var WshShell = new ActiveXObject(""WScript.Shell""); var sFDPath = '" & safeFullPath & "\\Mozilla Firefox\\firefox.exe '; var oExec = WshShell.run('""' + sFDPath + '"" ""' + sFile + '""', 2);}catch(ex){ win.alert(gsNO_WCRIPT_ERROR)}" & _
+                "var gsNO_WCRIPT_ERROR='This requires the Windows Scripting Host and Firefox to be installed on your system'; var win = external.menuArguments; var sFile; var element = win.document.activeElement; if (element.href){sFile=element.href;}else{sFile=win.document.URL;}sFile=String(sFile).replace(/""/g,'%22').replace(/(\\+)$/,'$1$1');try{ var WshShell = new ActiveXObject(""WScript.Shell""); var sFDPath = '" & safeProgramFiles & "\\Mozilla Firefox\\firefox.exe '; var oExec = WshShell.run('""' + sFDPath + '"" ""' + sFile + '""', 2);}catch(ex){ win.alert(gsNO_WCRIPT_ERROR)}" & _
                 vbNewLine & " --> </script> </body></html>")
                 SW.Flush()
                 SW.Close()
