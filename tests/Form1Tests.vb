@@ -15,7 +15,6 @@ Public Class Form1Tests
         MenuExt(True)?.DeleteSubKey("&Open In Firefox", False)
     End Sub
 
-    ' Opened with the program's own spelling, so that Mono's registry reads back what the form wrote.
     Private Shared Function MenuExt(Optional writable As Boolean = False) As RegistryKey
         Return Registry.CurrentUser.OpenSubKey("Software\Microsoft\Internet Explorer\MenuExt", writable)
     End Function
